@@ -4,6 +4,7 @@ Imports System.IO
 Imports System.Text
 Imports System.Threading
 Imports InTheHand.Net
+Imports InTheHand.Net.Bluetooth
 Imports InTheHand.Net.Sockets
 
 Public Class Form1
@@ -17,7 +18,8 @@ Public Class Form1
 
     Private inSocketStream As Stream
 
-    Private ServiceName As Guid
+    ' Serial Port Profile, the service that phones look for to open an RFCOMM stream.
+    Private ServiceName As Guid = BluetoothService.SerialPort
 
 
     Private btListener As BluetoothListener
@@ -34,6 +36,7 @@ Public Class Form1
             serverthread.Start()
         Catch ex As Exception
             Console.WriteLine(ex.StackTrace.ToString())
+            TextBox1.AppendText("Warning: Cannot start WiFi Listener." & vbCrLf & ex.Message & vbCrLf)
         End Try
 
         ' Bluetooth is started separately, so a failure here only adds a warning and the TCP
@@ -79,6 +82,7 @@ Public Class Form1
                 clientSocket.Close()
                 clientSocket = Nothing
             Catch ex2 As Exception
+                If clientSocket IsNot Nothing Then clientSocket.Close()
             End Try
         End While
 
@@ -132,6 +136,7 @@ Public Class Form1
 
         Dim appId As Integer = 1
         cmdByteBuffer = New Byte(bufferSize) {}
+        Dim cmdCharBuffer As Char() = New Char(Encoding.UTF8.GetMaxCharCount(bufferSize)) {}
 
         Dim blClient As BluetoothClient = Nothing
 
@@ -142,17 +147,19 @@ Public Class Form1
                 blClient = btListener.AcceptBluetoothClient()
                 ' Kept in a field rather than a local so that FormClosed can close it.
                 inSocketStream = blClient.GetStream
+                ' One decoder per connection keeps a character that is split across two reads whole.
+                Dim btDecoder As Decoder = Encoding.UTF8.GetDecoder()
                 Try
                     While (1 = 1)
                         lenData = inSocketStream.Read(cmdByteBuffer, 0, bufferSize)
-                        cmdStr = Encoding.UTF8.GetString(cmdByteBuffer, 0, lenData)
+                        cmdStr = New String(cmdCharBuffer, 0, btDecoder.GetChars(cmdByteBuffer, 0, lenData, cmdCharBuffer, 0, lenData = 0))
                         ' No line break is added here because a message can arrive split across
                         ' several reads. WriteToTrace is called with False for the same reason.
                         TextBox1.Invoke(New UpdateTextCallbackBT(AddressOf Me.UpdateTextBT), New Object() {cmdStr})
                         WriteToTrace(cmdStr, False)
                         ' A zero-length read means the peer has closed the stream. The empty
                         ' string still goes to the display and the trace before the loop ends.
-                        If cmdStr.Length = 0 Then Exit While
+                        If lenData = 0 Then Exit While
                     End While
                 Catch ex As Exception
 
