@@ -157,8 +157,8 @@ Public Class Form1
                         ' several reads. WriteToTrace is called with False for the same reason.
                         TextBox1.Invoke(New UpdateTextCallbackBT(AddressOf Me.UpdateTextBT), New Object() {cmdStr})
                         WriteToTrace(cmdStr, False)
-                        ' A zero-length read means the peer has closed the stream. The empty
-                        ' string still goes to the display and the trace before the loop ends.
+                        ' A zero-length read means the peer has closed the stream. What it flushes,
+                        ' usually an empty string, still goes to the display and the trace before the loop ends.
                         If lenData = 0 Then Exit While
                     End While
                 Catch ex As Exception
