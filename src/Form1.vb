@@ -35,7 +35,7 @@ Public Class Form1
             serverthread = New Threading.Thread(AddressOf ServerThreadProc)
             serverthread.Start()
         Catch ex As Exception
-            Console.WriteLine(ex.StackTrace.ToString())
+            Console.WriteLine(ex.StackTrace)
             TextBox1.AppendText("Warning: Cannot start WiFi Listener." & vbCrLf & ex.Message & vbCrLf)
         End Try
 
@@ -74,7 +74,7 @@ Public Class Form1
                 clientSocket = serverSocket.Accept()
                 ' Only this one Receive is read per connection, so a message is whatever the first
                 ' read returns, and the socket is then closed.
-                lenData = clientSocket.[Receive](cmdByteBuffer)
+                lenData = clientSocket.Receive(cmdByteBuffer)
                 cmdStr = Encoding.UTF8.GetString(cmdByteBuffer, 0, lenData)
 
                 TextBox1.Invoke(New UpdateTextCallback(AddressOf Me.UpdateText), New Object() {cmdStr})
