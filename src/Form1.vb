@@ -56,12 +56,9 @@ Public Class Form1
         Dim lenData As Integer
         Dim cmdByteBuffer As Byte()
         Dim cmdStr As String
-        Dim ackBuffer As Byte()
 
-        Dim appId As Integer = 1
         ' New Byte(bufferSize) has bufferSize + 1 elements, so Receive can fill up to 4097 bytes.
         cmdByteBuffer = New Byte(bufferSize) {}
-        ackBuffer = New Byte(bufferSize) {}
 
         ' Controls may only be touched on the UI thread. Invoke runs UpdateText there and waits
         ' until it returns.
@@ -95,11 +92,8 @@ Public Class Form1
         Dim lenData As Integer
         Dim cmdByteBuffer As Byte()
         Dim cmdStr As String
-        Dim ackBuffer As Byte()
 
-        Dim appId As Integer = 1
         cmdByteBuffer = New Byte(bufferSize) {}
-        ackBuffer = New Byte(bufferSize) {}
 
         Dim blClient As BluetoothClient = Nothing
         Dim blStream As Stream = Nothing
@@ -134,7 +128,6 @@ Public Class Form1
         Dim cmdByteBuffer As Byte()
         Dim cmdStr As String
 
-        Dim appId As Integer = 1
         cmdByteBuffer = New Byte(bufferSize) {}
         Dim cmdCharBuffer As Char() = New Char(Encoding.UTF8.GetMaxCharCount(bufferSize)) {}
 
