@@ -19,7 +19,7 @@ Public Class Form1
     Private inSocketStream As Stream
 
     ' Serial Port Profile, the service that phones look for to open an RFCOMM stream.
-    Private ServiceName As Guid = BluetoothService.SerialPort
+    Private ServiceId As Guid = BluetoothService.SerialPort
 
 
     Private btListener As BluetoothListener
@@ -42,7 +42,7 @@ Public Class Form1
         ' Bluetooth is started separately, so a failure here only adds a warning and the TCP
         ' listener keeps running.
         Try
-            btListener = New BluetoothListener(ServiceName)
+            btListener = New BluetoothListener(ServiceId)
             btListener.Start()
             isBTAvailable = True
             serverthreadBT = New Threading.Thread(AddressOf ServerThreadProcBT)
